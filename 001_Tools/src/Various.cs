@@ -86,9 +86,9 @@ namespace Tools
             try
             {
                 path = Path.GetDirectoryName(pathfile) + Conversions.ToString(Path.DirectorySeparatorChar);
-                // A root or a bare file name gives a null directory name, which turns into a lone
-                // backslash here and is reported as an empty path.
-                if (Operators.CompareString(path, "\\", false) == 0)
+                // A root or a bare file name gives a null or empty directory name, which turns into
+                // a lone separator here and is reported as an empty path.
+                if (Operators.CompareString(path, Conversions.ToString(Path.DirectorySeparatorChar), false) == 0)
                 {
                     path = "";
                 }
@@ -557,9 +557,9 @@ namespace Tools
             if (folderBrowserDialog.ShowDialog() == DialogResult.OK)
             {
                 text = folderBrowserDialog.SelectedPath;
-                // A picked folder must exist and contain a backslash followed by the product name
+                // A picked folder must exist and contain a separator followed by the product name
                 // somewhere in its path, otherwise the whole process is ended at this point.
-                if (!Various.IsPath(text) || !text.ToLower().Contains("\\" + folderBrowserDialog.Description.ToLower()))
+                if (!Various.IsPath(text) || !text.ToLower().Contains(Conversions.ToString(Path.DirectorySeparatorChar) + folderBrowserDialog.Description.ToLower()))
                 {
                     Process.GetCurrentProcess().Kill();
                 }
