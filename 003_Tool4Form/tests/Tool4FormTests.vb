@@ -62,13 +62,15 @@ Public Class Tool4FormTests
 
     ''' <summary>Waits until the output holds text, then until the stand-in browser has ended.</summary>
     Private Shared Sub WaitFor(output As StringBuilder, text As String)
+        Dim printed As String = ""
         For i = 1 To 40
             SyncLock output
-                If output.ToString.Contains(text) Then Thread.Sleep(2500) : Exit Sub
+                printed = output.ToString
             End SyncLock
+            If printed.Contains(text) Then Thread.Sleep(2500) : Exit Sub
             Thread.Sleep(500)
         Next
-        Throw New TimeoutException(text & " not in " & output.ToString)
+        Throw New TimeoutException(text & " not in " & printed)
     End Sub
 
     <Fact>
