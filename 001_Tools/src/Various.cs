@@ -92,6 +92,11 @@ namespace Tools
                 {
                     path = "";
                 }
+                // A drive root already ends in a separator, so the one added above is taken off.
+                else if (path.EndsWith(Conversions.ToString(Path.DirectorySeparatorChar) + Conversions.ToString(Path.DirectorySeparatorChar)))
+                {
+                    path = Various.LSTR(path, path.Length - 1);
+                }
             }
             catch (Exception ex)
             {
@@ -477,12 +482,13 @@ namespace Tools
 
         public static SizeF MeasureString(string t, ref Font f)
         {
-            // Only the font's name and size are copied, so its style is not measured; the 1x1
-            // bitmap just supplies a Graphics to measure with.
-            Font font = new Font(f.Name, f.Size);
+            // The font is copied with its size, unit and style; the 1x1 bitmap just supplies a
+            // Graphics to measure with.
+            Font font = new Font(f, f.Style);
             Bitmap bitmap = new Bitmap(1, 1);
             Graphics graphics = Graphics.FromImage(bitmap);
             SizeF result = graphics.MeasureString(t, font);
+            font.Dispose();
             graphics.Dispose();
             bitmap.Dispose();
             return result;
@@ -552,8 +558,7 @@ namespace Tools
                 File.Delete(text2);
             }
             Interaction.MsgBox(msg, MsgBoxStyle.OkOnly, null);
-            // If the dialog is cancelled, text stays empty or keeps the rejected saved line, and
-            // that value is still written to the file and returned.
+            // If the dialog is cancelled, nothing is saved and "" is returned.
             if (folderBrowserDialog.ShowDialog() == DialogResult.OK)
             {
                 text = folderBrowserDialog.SelectedPath;
@@ -563,6 +568,10 @@ namespace Tools
                 {
                     Process.GetCurrentProcess().Kill();
                 }
+            }
+            else
+            {
+                return "";
             }
             using (FileStream fileStream = File.Create(text2))
             {

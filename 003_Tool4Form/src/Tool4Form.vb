@@ -41,8 +41,8 @@ Public Class Tool4Form
         If Not IsFile(pdf) Then
             exe4pdf = "" : pdf = ""
         Else
-            ' Tries the configured browser first, then chrome, then msedge, by starting each and
-            ' killing it. It returns "" when none starts.
+            ' Looks for the configured browser first, then chrome, then msedge, without starting
+            ' any. It returns "" when none is found.
             exe4pdf = Check4PDF(exe4pdf)
             PDF4Help()
         End If
@@ -138,7 +138,7 @@ Public Class Tool4Form
             ElseIf IsNumeric(msg.Substring(i + f.Length, 1)) Then
                 Exit Sub
             End If
-            msg = msg.Remove(i, f.Length) : msg = msg.Insert(i, par) : ok = True
+            msg = msg.Remove(i, f.Length) : msg = msg.Insert(i, par) : ok = True : i += par.Length - f.Length
         Catch ex As Exception
             MsgBox("Par2Msg=" + par + vbNewLine + "ex=" + ex.Message)
         End Try
@@ -283,7 +283,8 @@ Public Class Tool4Form
                     Case True : p = """file:///" & pdf & "#page=" & p & """"
                 End Select
         End Select
-        Start4Process(frm1, exe4pdf & ".exe", p)
+        ' Without a browser the PDF is opened by the program that the system has for it.
+        If exe4pdf.Length = 0 Then Start4Process(frm1, pdf) Else Start4Process(frm1, exe4pdf & ".exe", p)
     End Sub
     Private Function GetParam4PDF(ByVal id As String) As String
         GetParam4PDF = ""
@@ -338,6 +339,7 @@ Public Class Tool4Form
                 frm.WindowState = FormWindowState.Normal
             End If
         Catch ex As Exception
+            frm.WindowState = FormWindowState.Normal : MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
     Private Function Check4PDF(ByVal ex4pdf As String) As String
@@ -345,12 +347,14 @@ Public Class Tool4Form
         t += "chrome;msedge"
         Dim tmp As String() = Split(t, ";")
         For Each t In tmp
-            Try
-                Dim p As Process = Process.Start(t + ".exe") : p.Kill() : Check4PDF = t
-            Catch ex As Exception
-                Continue For
-            End Try
-            Exit Function
+            ' A browser is found where Process.Start looks for it: under the App Paths keys of the
+            ' registry or in a folder of the PATH.
+            For Each k As String In {"HKEY_CURRENT_USER", "HKEY_LOCAL_MACHINE"}
+                If Not IsNothing(Microsoft.Win32.Registry.GetValue(k + "\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\" + t + ".exe", "", Nothing)) Then Return t
+            Next
+            For Each d As String In Split(Environment.GetEnvironmentVariable("PATH"), Path.PathSeparator)
+                If IsFile(d + "\" + t + ".exe") Then Return t
+            Next
         Next
         Return ""
     End Function

@@ -43,13 +43,16 @@ Public Class Tool4FormTests
         Xdotool("key Return")
     End Function
 
-    ''' <summary>Starts a copy of the example in folder, with the browser stand-in first on PATH.</summary>
-    Private Shared Function StartExample(folder As String, output As StringBuilder) As Process
+    ''' <summary>
+    ''' Starts a copy of the example in folder, with first, else the browser stand-in, first on PATH.
+    ''' Mono's trace prints each Process.Start that the example makes.
+    ''' </summary>
+    Private Shared Function StartExample(folder As String, output As StringBuilder, Optional first As String = Nothing) As Process
         For Each f As String In {"Tool4FormExample.exe", "Tool4Form.dll", "Tools.dll", "Tool4FormExample.E.pdf"}
             File.Copy(Path.Combine(bin, f), Path.Combine(folder, f))
         Next
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(folder, "Tool4FormExample.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("PATH") = Path.GetFullPath(Path.Combine(bin, "../../../../../stubs")) & ":" & info.EnvironmentVariables("PATH")
+        Dim info As New ProcessStartInfo("mono", "--trace=M:System.Diagnostics.Process:Start """ & Path.Combine(folder, "Tool4FormExample.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("PATH") = If(first, Path.GetFullPath(Path.Combine(bin, "../../../../../stubs"))) & ":" & info.EnvironmentVariables("PATH")
         Dim p As New Process With {.StartInfo = info}
         AddHandler p.OutputDataReceived, Sub(s, e)
                                              SyncLock output
@@ -193,6 +196,25 @@ Public Class Tool4FormTests
             Xdotool("search --sync --limit 1 --name ""^Test form$"" windowfocus key shift+Tab F1")
             Assert.Contains("Read this", CloseMessage())
             Assert.Equal(4, output.ToString.Split({"chrome.exe file:"}, StringSplitOptions.None).Length)
+            ' The browser was started for these three only, and not at startup to look for it.
+            Assert.Equal(4, output.ToString.Split({"ENTER: System.Diagnostics.Process:Start (string"}, StringSplitOptions.None).Length)
+        Finally
+            p.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub F1WithoutABrowserOpensThePdfByTheSystem()
+        Dim folder As String = NewFolder("Tool4FormExample", "1" & vbTab & "Test form^Tip^9")
+        Dim output As New StringBuilder, p As Process = StartExample(folder, output, folder)
+        Try
+            ' Mono opens a file by running it, so the PDF here is a script that says it was opened.
+            Dim pdf As String = Path.Combine(folder, "Tool4FormExample.E.pdf")
+            File.WriteAllText(pdf, "#!/bin/sh" & vbLf & "echo ""opened $0""" & vbLf)
+            Run("chmod", "+x " & pdf)
+            Xdotool("search --sync --limit 1 --name ""^Test form$"" windowfocus key F1")
+            WaitFor(output, "opened " & folder)
+            Assert.Contains("Tool4FormExample.E.pdf", output.ToString)
         Finally
             p.Kill()
         End Try
