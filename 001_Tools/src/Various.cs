@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics;
 using System.Drawing;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Security.Principal;
 using System.Threading;
 using System.Windows.Forms;
@@ -56,18 +55,18 @@ namespace Tools
             }
             // Each pass removes the last path segment; a drive colon found while scanning
             // backwards ends the work early, so "C:\a\b" with cut 5 gives "C:\".
-            for (int i = cut; i >= 1; i += -1)
+            for (int i = cut; i >= 1; i--)
             {
-                for (int num = Strings.Len(path); num >= 1; num += -1)
+                for (int position = Strings.Len(path); position >= 1; position--)
                 {
-                    char ch = Conversions.ToChar(Strings.Mid(path, num, 1));
+                    char ch = Conversions.ToChar(Strings.Mid(path, position, 1));
                     if (ch == ':')
                     {
-                        return Various.LSTR(path, num) + Conversions.ToString(Path.DirectorySeparatorChar);
+                        return Various.LSTR(path, position) + Conversions.ToString(Path.DirectorySeparatorChar);
                     }
                     if (ch == Path.DirectorySeparatorChar)
                     {
-                        path = Various.LSTR(path, num - 1);
+                        path = Various.LSTR(path, position - 1);
                         break;
                     }
                 }
@@ -108,15 +107,14 @@ namespace Tools
             {
                 file = Path.GetFileName(pathfile);
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex3);
+                ProjectData.SetProjectError(ex);
                 file = "";
                 ProjectData.ClearProjectError();
             }
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
         public static bool IsPath(string path)
         {
             bool result;
@@ -144,7 +142,6 @@ namespace Tools
             return result;
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
         public static bool IsFile(string file)
         {
             bool result;
@@ -178,17 +175,17 @@ namespace Tools
         public static object NZ(object test, object substitute)
         {
             object result;
-            if (Information.IsNothing(RuntimeHelpers.GetObjectValue(test)))
+            if (Information.IsNothing(test))
             {
-                result = RuntimeHelpers.GetObjectValue(substitute);
+                result = substitute;
             }
-            else if (Information.IsDBNull(RuntimeHelpers.GetObjectValue(test)))
+            else if (Information.IsDBNull(test))
             {
-                result = RuntimeHelpers.GetObjectValue(substitute);
+                result = substitute;
             }
             else
             {
-                result = RuntimeHelpers.GetObjectValue(test);
+                result = test;
             }
             return result;
         }
@@ -239,16 +236,13 @@ namespace Tools
             // This must run before Thread.CurrentPrincipal is read, so that the cast below gets a
             // WindowsPrincipal.
             AppDomain.CurrentDomain.SetPrincipalPolicy(PrincipalPolicy.WindowsPrincipal);
-            string text = Strings.UCase(((WindowsIdentity)((WindowsPrincipal)Thread.CurrentPrincipal).Identity).Name);
-            string[] array = text.Split(new char[]
-            {
-                '\\'
-            });
+            string text = Strings.UCase(((WindowsPrincipal)Thread.CurrentPrincipal).Identity.Name);
+            string[] parts = text.Split('\\');
             // Only the last part after a backslash is kept, so "DOMAIN\USER" gives "USER" and a
             // name without a backslash stays whole.
-            for (int i = 0; i < array.Length; i++)
+            for (int i = 0; i < parts.Length; i++)
             {
-                text = array[i];
+                text = parts[i];
             }
             text = text.ToUpper();
             return text;
@@ -263,35 +257,28 @@ namespace Tools
             }
             else
             {
-                string[] array = file.Split(new char[]
-                {
-                    '.'
-                });
+                string[] parts = file.Split('.');
                 try
                 {
                     // The last dot part is the extension and every part before the second to last
                     // one is kept as the base, so "guide.g.pdf" is tried as "guide.e.pdf",
                     // "guide.f.pdf", "guide.g.pdf" and then "guide.i.pdf".
-                    string extension = "." + array[array.Length - 1];
-                    array[array.Length - 2].ToLower();
-                    string text = "";
-                    int num2 = array.Length - 2;
+                    string extension = "." + parts[parts.Length - 1];
+                    parts[parts.Length - 2].ToLower();
+                    string baseName = "";
                     int i = 1;
-                    while (i <= num2)
+                    while (i <= parts.Length - 2)
                     {
-                        text = text + array[i - 1] + ".";
+                        baseName = baseName + parts[i - 1] + ".";
                         i++;
                     }
-                    string[] array3 = "e,f,g,i".Split(new char[]
+                    string[] languages = "e,f,g,i".Split(',');
+                    for (i = 0; i < languages.Length; i++)
                     {
-                        ','
-                    });
-                    for (i = 0; i < array3.Length; i++)
-                    {
-                        string language = array3[i];
-                        if (Various.IsFile(text + language + extension))
+                        string language = languages[i];
+                        if (Various.IsFile(baseName + language + extension))
                         {
-                            result = text + language + extension;
+                            result = baseName + language + extension;
                             return result;
                         }
                     }
@@ -308,7 +295,7 @@ namespace Tools
 
         public static string PDF4Program(string path, string appname)
         {
-            string text = Conversions.ToString(Various.GetUserLanguage());
+            string language = Conversions.ToString(Various.GetUserLanguage());
             path = path.Trim();
             string result;
             try
@@ -320,18 +307,15 @@ namespace Tools
                     path += "\\";
                 }
                 appname = path + appname + ".";
-                text = text.ToLower();
-                result = appname + text + ".pdf";
+                language = language.ToLower();
+                result = appname + language + ".pdf";
                 // If no language file exists, result stays the last name tried, the one with "i",
                 // even though that file is missing.
                 if (!Various.IsFile(result))
                 {
-                    foreach (string text2 in "e,f,g,i".Split(new char[]
+                    foreach (string letter in "e,f,g,i".Split(','))
                     {
-                        ','
-                    }))
-                    {
-                        result = appname + text2 + ".pdf";
+                        result = appname + letter + ".pdf";
                         if (Various.IsFile(result))
                         {
                             break;
@@ -367,7 +351,7 @@ namespace Tools
         
         public static string DecimalBytes2String(long size)
         {
-            string text;
+            string unit;
             decimal d;
             // Sizes are split into powers of 1000 and rounded to one decimal, so 1500000 gives
             // "1.5 MB" in the current culture format; anything below 1000000, even 0, is shown in
@@ -375,105 +359,103 @@ namespace Tools
             if (size < 1000000.0)
             {
                 d = new decimal(size / 1000.0);
-                text = " KB";
+                unit = " KB";
             }
             else if (size < 1E+09)
             {
                 d = new decimal(size / 1000000.0);
-                text = " MB";
+                unit = " MB";
             }
             else if (size < 1E+12)
             {
                 d = new decimal(size / 1E+09);
-                text = " GB";
+                unit = " GB";
             }
             else if (size < 1E+15)
             {
                 d = new decimal(size / 1E+12);
-                text = " TB";
+                unit = " TB";
             }
             else if (size < 1E+18)
             {
                 d = new decimal(size / 1E+15);
-                text = " PB";
+                unit = " PB";
             }
             else if (size < 1E+21)
             {
                 d = new decimal(size / 1E+18);
-                text = " EB";
+                unit = " EB";
             }
             else if (size < 1E+24)
             {
                 d = new decimal(size / 1E+21);
-                text = " ZB";
+                unit = " ZB";
             }
             else
             {
                 d = new decimal(size / 1E+24);
-                text = " YB";
+                unit = " YB";
             }
-            text = Conversions.ToString(Math.Round(d, 1)) + text;
-            return text;
+            return Conversions.ToString(Math.Round(d, 1)) + unit;
         }
         
         public static string BinaryBytes2String(long size)
         {
-            string text;
+            string unit;
             decimal d;
             if (size < 1048576.0)
             {
                 d = new decimal(size / 1024.0);
-                text = " KiB";
+                unit = " KiB";
             }
             else if (size < 1073741824.0)
             {
                 d = new decimal(size / 1048576.0);
-                text = " MiB";
+                unit = " MiB";
             }
             else if (size < 1099511627776.0)
             {
                 d = new decimal(size / 1073741824.0);
-                text = " GiB";
+                unit = " GiB";
             }
             else if (size < 1125899906842624.0)
             {
                 d = new decimal(size / 1099511627776.0);
-                text = " TiB";
+                unit = " TiB";
             }
             else if (size < 1.152921504606847E+18)
             {
                 d = new decimal(size / 1125899906842624.0);
-                text = " PiB";
+                unit = " PiB";
             }
             else if (size < 1.1805916207174113E+21)
             {
                 d = new decimal(size / 1.152921504606847E+18);
-                text = " EiB";
+                unit = " EiB";
             }
             else if (size < 1.2089258196146292E+24)
             {
                 d = new decimal(size / 1.1805916207174113E+21);
-                text = " ZiB";
+                unit = " ZiB";
             }
             else
             {
                 // This branch divides by 1E+80 rather than by 1024 to the 8th power, but like the
                 // others above EiB it is never reached from a long.
                 d = new decimal(size / 1E+80);
-                text = " YiB";
+                unit = " YiB";
             }
-            text = Conversions.ToString(Math.Round(d, 1)) + text;
-            return text;
+            return Conversions.ToString(Math.Round(d, 1)) + unit;
         }
 
         public static void FillText(ref Font f, ref string t1, string t2, float ep2)
         {
-            SizeF sizeF = Various.MeasureString(t1, ref f);
-            SizeF sizeF2 = Various.MeasureString(t2, ref f);
-            SizeF sizeF3 = Various.MeasureString(" ", ref f);
+            SizeF size1 = Various.MeasureString(t1, ref f);
+            SizeF size2 = Various.MeasureString(t2, ref f);
+            SizeF spaceSize = Various.MeasureString(" ", ref f);
             // Spaces are added one width at a time until t1 plus t2 would reach ep2, so the result
             // can run past ep2 by up to one space.
-            for (float num = sizeF.Width; num < ep2 - sizeF2.Width; num += sizeF3.Width)
+            for (float width = size1.Width; width < ep2 - size2.Width; width += spaceSize.Width)
             {
                 t1 += " ";
             }
@@ -503,19 +485,17 @@ namespace Tools
             }
             else
             {
-                string left = sql;
                 result = "";
-                int num = Strings.Len(left);
                 int i = 1;
-                while (i <= num)
+                while (i <= Strings.Len(sql))
                 {
-                    object right = Strings.Mid(left, i, 1);
-                    result = Conversions.ToString(Operators.ConcatenateObject(result, right));
+                    string ch = Strings.Mid(sql, i, 1);
+                    result += ch;
                     // Each single quote is doubled, so "it's" becomes "it''s", the form SQL
                     // expects inside a quoted string.
-                    if (Operators.ConditionalCompareObjectEqual(right, '\'', false))
+                    if (ch == "'")
                     {
-                        result = Conversions.ToString(Operators.ConcatenateObject(result, right));
+                        result += ch;
                     }
                     i++;
                 }
@@ -525,29 +505,29 @@ namespace Tools
         
         public static string GetStartFolder(string msg, string product)
         {
-            string text = "";
+            string folder = "";
             // CutPath(2, ...) drops the last two folders of the local app data path, and
             // CutPath(0, ...) only makes sure it ends in a separator, so the text file sits two
             // levels above that path and is named after the product.
-            string text2 = Various.CutPath(2, Application.LocalUserAppDataPath);
-            text2 = Various.CutPath(0, text2) + product + ".txt";
+            string savedFile = Various.CutPath(2, Application.LocalUserAppDataPath);
+            savedFile = Various.CutPath(0, savedFile) + product + ".txt";
             FolderBrowserDialog folderBrowserDialog = new FolderBrowserDialog();
             folderBrowserDialog.Description = product;
             folderBrowserDialog.ShowNewFolderButton = false;
-            if (Various.IsFile(text2))
+            if (Various.IsFile(savedFile))
             {
-                using (StreamReader streamReader = new StreamReader(text2))
+                using (StreamReader streamReader = new StreamReader(savedFile))
                 {
-                    text = streamReader.ReadLine();
+                    folder = streamReader.ReadLine();
                 }
                 try
                 {
                     // A remembered folder is reused only if its path ends with the product name,
                     // compared without case; a shorter saved line makes RSTR return the whole
                     // line, which then fails the match and the file is deleted.
-                    if (Operators.CompareString(Various.RSTR(text, folderBrowserDialog.Description.Length).ToLower(), folderBrowserDialog.Description.ToLower(), false) == 0)
+                    if (Operators.CompareString(Various.RSTR(folder, folderBrowserDialog.Description.Length).ToLower(), folderBrowserDialog.Description.ToLower(), false) == 0)
                     {
-                        return text;
+                        return folder;
                     }
                 }
                 catch (Exception ex)
@@ -555,16 +535,16 @@ namespace Tools
                     ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                File.Delete(text2);
+                File.Delete(savedFile);
             }
             Interaction.MsgBox(msg, MsgBoxStyle.OkOnly, null);
             // If the dialog is cancelled, nothing is saved and "" is returned.
             if (folderBrowserDialog.ShowDialog() == DialogResult.OK)
             {
-                text = folderBrowserDialog.SelectedPath;
+                folder = folderBrowserDialog.SelectedPath;
                 // A picked folder must exist and contain a separator followed by the product name
                 // somewhere in its path, otherwise the whole process is ended at this point.
-                if (!Various.IsPath(text) || !text.ToLower().Contains(Conversions.ToString(Path.DirectorySeparatorChar) + folderBrowserDialog.Description.ToLower()))
+                if (!Various.IsPath(folder) || !folder.ToLower().Contains(Conversions.ToString(Path.DirectorySeparatorChar) + folderBrowserDialog.Description.ToLower()))
                 {
                     Process.GetCurrentProcess().Kill();
                 }
@@ -573,14 +553,14 @@ namespace Tools
             {
                 return "";
             }
-            using (FileStream fileStream = File.Create(text2))
+            using (FileStream fileStream = File.Create(savedFile))
             {
                 fileStream.Close();
             }
             // The file was just created empty, so appending the single selected path leaves
             // exactly one line, which is what the ReadLine above reads back on the next call.
-            My.MyProject.Computer.FileSystem.WriteAllText(text2, text, true);
-            return text;
+            My.MyProject.Computer.FileSystem.WriteAllText(savedFile, folder, true);
+            return folder;
         }
     }
 }
