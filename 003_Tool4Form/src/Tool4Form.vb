@@ -178,10 +178,10 @@ Public Class Tool4Form
     ''' digits, or CInt fails on the empty string.
     ''' </summary>
     Private Function GetFormID(ByVal name As String) As Integer
-        Dim t As String = "", i As Char
+        Dim t As String = "", digit As Char
         For j = name.Length - 1 To 1 Step -1
-            i = CChar(name.Substring(j, 1))
-            If IsNumeric(i) Then t = i + t Else Exit For
+            digit = CChar(name.Substring(j, 1))
+            If IsNumeric(digit) Then t = digit + t Else Exit For
         Next
         Return CInt(t)
     End Function
@@ -298,7 +298,7 @@ Public Class Tool4Form
             If t.Length > 0 Then
                 Select Case t.Substring(0, 1)
                     ' A "!" part shows its text as a message, and "!" tells F1 to open nothing.
-                    Case "!" : t = RSTR(t, t.Length - 1).Trim : GetParam4PDF = "!" : MsgBox(t, vbInformation, tmp(0).ToString) : GetParam4PDF = "!" : Exit For
+                    Case "!" : t = RSTR(t, t.Length - 1).Trim : GetParam4PDF = "!" : MsgBox(t, vbInformation, tmp(0)) : Exit For
                     Case "#" : GetParam4PDF = GetPage(t) : Exit For
                     Case "§" : GetParam4PDF = GetChapter(t) : Exit For
                 End Select
@@ -325,7 +325,7 @@ Public Class Tool4Form
         Catch ex As Exception
         End Try
         ' Returns the string "0" on a miss or an error.
-        Return CStr(0)
+        Return "0"
     End Function
     Public Sub Start4Process(ByRef frm As Form, ByVal start As String, Optional ByVal param As String = "")
         Try
